@@ -299,5 +299,6 @@ Module protocol
     End Function
 
     Public Sub logbin(ByVal data() As Byte, ByVal len As Integer)
+        Debug.WriteLine(BitConverter.ToString(data, 0, len))
     End Sub
 End Module
