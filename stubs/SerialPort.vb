@@ -32,7 +32,9 @@ Namespace Global.System.IO.Ports
             stream = New FileStream(portName, FileMode.Open, FileAccess.ReadWrite)
             Dim reader As New Threading.Thread(AddressOf ReadLoop)
             reader.IsBackground = True
-            reader.Start(stream)
+            ' The reader has a FileStream of its own on the port's handle: a FileStream's buffer
+            ' can't serve a blocked read and a write at once.
+            reader.Start(New FileStream(stream.SafeFileHandle, FileAccess.Read))
         End Sub
 
         Public Sub Write(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer)
