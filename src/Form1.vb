@@ -179,7 +179,7 @@ Public Class Form1
             Case 9
                 update_inscience = dodownload(My.Resources.updatebins.appd, False)
             Case 10
-                ret = validate() 'check the crc
+                ret = protocol.validate() 'check the crc
             Case 11
                 ret = set_led(1, 1)
             Case 12
