@@ -36,6 +36,11 @@ Public Class Updater
         board = Process.Start(start)
     End Sub
 
+    ' Sends the board's stand-in a signal: STOP pauses it, CONT resumes it.
+    Public Sub Signal(ByVal name As String)
+        Process.Start("kill", "-" & name & " " & board.Id).WaitForExit()
+    End Sub
+
     ' Reads the form on its own thread.
     Public Function Shown(Of T)(ByVal read As Func(Of Form1, T)) As T
         Return Form.Invoke(read, Form)
@@ -57,6 +62,7 @@ Public Class Updater
             ui.Join()
         Finally
             If board IsNot Nothing Then
+                Signal("CONT")
                 board.StandardInput.Close()
                 board.WaitForExit()
             End If

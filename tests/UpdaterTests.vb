@@ -6,28 +6,40 @@ Public Class UpdaterTests
             Assert.Equal("Updater firmware version: 30", updater.Shown(Function(f) f.LabelFWUpdateVer.Text))
             Assert.Equal("Please connect Galretra", updater.Shown(Function(f) f.LabelStatus.Text))
             Assert.False(updater.Shown(Function(f) f.ButtonStart.Enabled))
-            Assert.True(updater.Shown(Function(f) f.SerialScanTimer.Enabled))
+            Assert.True(updater.Shown(Function(f) f.Visible And f.SerialScanTimer.Enabled))
         End Using
     End Sub
 
-    <Fact>
-    Public Sub DetectShowsTheBoardsData()
-        Dim image As String = IO.Path.GetTempFileName()
-        IO.File.Delete(image)
+    <Theory>
+    <InlineData(-1, "Invalid")>
+    <InlineData(12, "12")>
+    Public Sub DetectShowsTheBoardsData(ByVal firmware As Integer, ByVal shown As String)
+        Dim image As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
+        If firmware >= 0 Then
+            Dim flash(&H3FFFF) As Byte
+            BitConverter.GetBytes(firmware).CopyTo(flash, &H3FFE0)
+            IO.File.WriteAllBytes(image, flash)
+        End If
         Using updater As New Updater()
             updater.PlugBoard(4242, 7, image)
             Assert.True(updater.WaitFor(Function(f) f.ButtonStart.Enabled))
             Assert.Equal("Galretra device found", updater.Shown(Function(f) f.LabelStatus.Text))
             Assert.Equal("4242", updater.Shown(Function(f) f.LabelSerial.Text))
             Assert.Equal("7", updater.Shown(Function(f) f.LabelMAC.Text))
-            Assert.Equal("Invalid", updater.Shown(Function(f) f.LabelCurFW.Text))
+            Assert.Equal(shown, updater.Shown(Function(f) f.LabelCurFW.Text))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DetectReportsAPortThatWontOpen()
+        Using updater As New Updater("/nonexistent/galretra" & ControlChars.Tab & "USB\VID_120B&PID_C918\1")
+            Assert.True(updater.WaitFor(Function(f) f.LabelStatus.Text = "Can't open communication port. [Error C1_0]"))
         End Using
     End Sub
 
     <Fact>
     Public Sub UpdateFlashesTheImages()
-        Dim image As String = IO.Path.GetTempFileName()
-        IO.File.Delete(image)
+        Dim image As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
         Using updater As New Updater()
             updater.PlugBoard(4243, 7, image)
             Assert.True(updater.WaitFor(Function(f) f.ButtonStart.Enabled))
@@ -45,5 +57,19 @@ Public Class UpdaterTests
         Global.SelviMex.My.Resources.updatebins.application.CopyTo(expected, &H10000)
         Global.SelviMex.My.Resources.updatebins.appd.CopyTo(expected, &H3FFE0)
         Assert.Equal(expected, IO.File.ReadAllBytes(image))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateStopsWhenNoAckComes()
+        Using updater As New Updater()
+            updater.PlugBoard(4244, 7, IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName()))
+            Assert.True(updater.WaitFor(Function(f) f.ButtonStart.Enabled))
+            updater.Signal("STOP")
+            updater.Form.Invoke(New Action(AddressOf updater.Form.ButtonStart.PerformClick))
+            Assert.True(updater.WaitFor(Function(f) f.LabelStatus.Text = "Update failed, please disconnect Galretra and restart this application [Error S1_0]"))
+            Assert.False(updater.Shown(Function(f) f.ButtonStart.Enabled))
+            Dim port As Object = updater.Shown(Function(f) GetType(Form1).GetProperty("serport", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f))
+            Assert.False(port.IsOpen)
+        End Using
     End Sub
 End Class
