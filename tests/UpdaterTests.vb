@@ -49,11 +49,7 @@ Public Class UpdaterTests
             Assert.Equal(100, updater.Shown(Function(f) f.ProgressBar1.Value))
             Assert.False(updater.Shown(Function(f) f.ButtonStart.Enabled))
         End Using
-        Dim expected(&H3FFFF) As Byte
-        IO.File.ReadAllBytes(image).CopyTo(expected, 0)
-        For i As Integer = &H10000 To &H3FFFF
-            expected(i) = 255
-        Next
+        Dim expected() As Byte = Enumerable.Repeat(CByte(255), &H40000).ToArray()
         Global.SelviMex.My.Resources.updatebins.application.CopyTo(expected, &H10000)
         Global.SelviMex.My.Resources.updatebins.appd.CopyTo(expected, &H3FFE0)
         Assert.Equal(expected, IO.File.ReadAllBytes(image))
