@@ -24,16 +24,17 @@ Module GalretraBoard
             erase_range(0, flash.Length)
         End If
 
-        Dim link As String = IO.Path.Combine(IO.Path.GetTempPath(), "galretra-" & serial)
-        socat = Process.Start("socat", "pty,raw,echo=0,link=" & link & "-board pty,raw,echo=0,link=" & link & "-host")
-        While Not (IO.File.Exists(link & "-board") And IO.File.Exists(link & "-host"))
+        Dim board_link As String = IO.Path.Combine(IO.Path.GetTempPath(), "galretra-" & serial & "-board")
+        Dim host_link As String = IO.Path.Combine(IO.Path.GetTempPath(), "galretra-" & serial & "-host")
+        socat = Process.Start("socat", "pty,raw,echo=0,link=" & board_link & " pty,raw,echo=0,link=" & host_link)
+        While Not (IO.File.Exists(board_link) And IO.File.Exists(host_link))
             Threading.Thread.Sleep(20)
         End While
-        port = New IO.FileStream(link & "-board", IO.FileMode.Open, IO.FileAccess.ReadWrite)
+        port = New IO.FileStream(board_link, IO.FileMode.Open, IO.FileAccess.ReadWrite)
 
         ports_table = Environment.GetEnvironmentVariable("SELVIMEX_PORTS")
         If ports_table Is Nothing Then ports_table = IO.Path.Combine(IO.Path.GetTempPath(), "selvimex-ports.txt")
-        ports_line = link & "-host" & ControlChars.Tab & "USB\VID_120B&PID_C918\" & serial
+        ports_line = host_link & ControlChars.Tab & "USB\VID_120B&PID_C918\" & serial
         IO.File.AppendAllText(ports_table, ports_line & vbLf)
 
         Dim server As New Threading.Thread(Sub() serve(serial, hwversion))
@@ -41,7 +42,7 @@ Module GalretraBoard
         server.Start()
         AddHandler Console.CancelKeyPress, Sub(sender, e) unplug()
         AddHandler AppDomain.CurrentDomain.UnhandledException, Sub(sender, e) unplug()
-        Console.WriteLine("Galretra " & serial & " plugged in at " & link & "-host. Press Enter to unplug.")
+        Console.WriteLine("Galretra " & serial & " plugged in at " & host_link & ". Press Enter to unplug.")
         Console.ReadLine()
         unplug()
     End Sub
