@@ -68,9 +68,9 @@ Public Class Form1
         Dim recvlen As Integer
         Dim recvpacket(0) As Byte
 
-        ' Only the bytes present when the event fired are read. Bytes arriving later raise another
-        ' DataReceived event.
-        While (i > 0)
+        ' Only the bytes present when the event fired are read, and none once a failed step has
+        ' closed the port. Bytes arriving later raise another DataReceived event.
+        While (i > 0 AndAlso serport.IsOpen)
             curbyte = serport.ReadByte()
             recvlen = recv_indata(curbyte)
             If (recvlen > 0) Then    'a whole packet has been received

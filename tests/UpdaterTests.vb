@@ -68,4 +68,36 @@ Public Class UpdaterTests
             Assert.False(port.IsOpen)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub UpdateReadsNoMoreOnceAFailedStepClosesThePort()
+        Dim link As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
+        Dim socat As Process = Process.Start("socat", "pty,raw,echo=0,link=" & link & " pty,raw,echo=0,link=" & link & "-host")
+        While Not IO.File.Exists(link & "-host")
+            Threading.Thread.Sleep(20)
+        End While
+        Dim ack() As Byte = {0, 5, &HFA, &HF0, &H74, &H90, 0}
+        Dim devinfo() As Byte = {0, 6, 4, &HF1, &H40, &H46, 1, 1, 1, 2, 7, 1, 1, 1, 1, 1, 1, 1, 1, 1, 1, 2, 12, 1, 1, 1, 0}
+        Using board As New IO.FileStream(link, IO.FileMode.Open, IO.FileAccess.ReadWrite), updater As New Updater(link & "-host" & ControlChars.Tab & "USB\VID_120B&PID_C918\1")
+            Assert.True(updater.WaitFor(Function(f) f.LabelStatus.Text = "Galretra device found"))
+            board.Write(ack.Concat(devinfo).ToArray(), 0, ack.Length + devinfo.Length)
+            board.Flush()
+            Assert.True(updater.WaitFor(Function(f) f.ButtonStart.Enabled))
+            updater.Form.Invoke(New Action(AddressOf updater.Form.ButtonStart.PerformClick))
+            ' While the form is busy, two acks come at once and the board is unplugged: the step that
+            ' the first ack starts fails to write and closes the port, so the second stays unread.
+            updater.Form.Invoke(New Action(Sub()
+                                               Dim port As Object = GetType(Form1).GetProperty("serport", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(updater.Form)
+                                               board.Write(ack.Concat(ack).ToArray(), 0, 2 * ack.Length)
+                                               board.Flush()
+                                               While port.BytesToRead <> ack.Length
+                                                   Threading.Thread.Sleep(20)
+                                               End While
+                                               Process.Start("kill", CStr(socat.Id)).WaitForExit()
+                                               socat.WaitForExit()
+                                           End Sub))
+            Threading.Thread.Sleep(1000)
+            Assert.Equal("Update failed, please disconnect Galretra and restart this application [Error WR1_1]", updater.Shown(Function(f) f.LabelStatus.Text))
+        End Using
+    End Sub
 End Class
