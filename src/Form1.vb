@@ -15,7 +15,8 @@ Public Class Form1
     Private Sub SerialScanTimer_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SerialScanTimer.Tick
         Try
             Dim searcher As ManagementObjectSearcher = New ManagementObjectSearcher("root\CIMV2", "SELECT * FROM Win32_SerialPort")
-            For Each Port As ManagementObject In searcher.Get()
+            Dim found As ManagementObjectCollection = searcher.Get()
+            For Each Port As ManagementObject In found
                 ' The device is recognised by its USB vendor and product id; ToUpper makes the
                 ' match case-insensitive.
                 If (Port("PNPDeviceID").ToString().ToUpper().Contains("VID_120B&PID_C918")) Then
@@ -41,6 +42,8 @@ Public Class Form1
                     getdevinfo()
                 End If
             Next
+            found.Dispose()
+            searcher.Dispose()
         Catch err As ManagementException
             SerialScanTimer.Enabled = False
             AppError("An error occurred while querying for WMI data: " + err.Message, "W1")

@@ -10,9 +10,9 @@ Namespace Global.System.Management
             Me.query = query
         End Sub
 
-        Public Function [Get]() As List(Of ManagementObject)
+        Public Function [Get]() As ManagementObjectCollection
             If query <> "SELECT * FROM Win32_SerialPort" Then Throw New ManagementException("Invalid class")
-            Dim ports As New List(Of ManagementObject)
+            Dim ports As New ManagementObjectCollection
             Dim table As String = Environment.GetEnvironmentVariable("SELVIMEX_PORTS")
             If table Is Nothing Then table = IO.Path.Combine(IO.Path.GetTempPath(), "selvimex-ports.txt")
             If IO.File.Exists(table) Then
@@ -23,6 +23,17 @@ Namespace Global.System.Management
             End If
             Return ports
         End Function
+
+        ' The table is read whole, so there is nothing to release.
+        Public Sub Dispose()
+        End Sub
+    End Class
+
+    Public Class ManagementObjectCollection
+        Inherits List(Of ManagementObject)
+
+        Public Sub Dispose()
+        End Sub
     End Class
 
     Public Class ManagementObject
