@@ -76,6 +76,8 @@ Public Class UpdaterTests
         While Not IO.File.Exists(link & "-host")
             Threading.Thread.Sleep(20)
         End While
+        ' Frames as the board sends them: the ack (F0FA), and the device info (F104) of serial 1, HW 7
+        ' and firmware 12.
         Dim ack() As Byte = {0, 5, &HFA, &HF0, &H74, &H90, 0}
         Dim devinfo() As Byte = {0, 6, 4, &HF1, &H40, &H46, 1, 1, 1, 2, 7, 1, 1, 1, 1, 1, 1, 1, 1, 1, 1, 2, 12, 1, 1, 1, 0}
         Using board As New IO.FileStream(link, IO.FileMode.Open, IO.FileAccess.ReadWrite), updater As New Updater(link & "-host" & ControlChars.Tab & "USB\VID_120B&PID_C918\1")
