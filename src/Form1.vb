@@ -133,11 +133,11 @@ Public Class Form1
     ''' </summary>
     Private Function doupdate(ByVal ack As Boolean, ByVal reset As Boolean) As Integer
         Static update_started As Boolean = False
-        Static update_inscience As Boolean = False
+        Static download_finished As Boolean = False
         Dim ret As Integer
         If (reset) Then
             update_statecnt = 0
-            update_inscience = dodownload(Nothing, True)
+            download_finished = dodownload(Nothing, True)
             Return update_statecnt
         End If
 
@@ -147,7 +147,7 @@ Public Class Form1
                 ' state advances only once dodownload has reported the last chunk sent, so earlier
                 ' acks re-enter the same state and send the next chunk.
                 If (update_statecnt = 7 Or update_statecnt = 9) Then    'the file download operation needs multiple steps
-                    If (update_inscience) Then
+                    If (download_finished) Then
                         update_statecnt += 1
                     End If
                 Else
@@ -176,11 +176,11 @@ Public Class Form1
             Case 6
                 ret = setaddress(134283264) 'set address pointer to 0x08010000
             Case 7
-                update_inscience = dodownload(My.Resources.updatebins.application, False)
+                download_finished = dodownload(My.Resources.updatebins.application, False)
             Case 8
                 ret = setaddress(134479840) 'set address pointer to 0x0803FFE0 because the app descriptor starts there
             Case 9
-                update_inscience = dodownload(My.Resources.updatebins.appd, False)
+                download_finished = dodownload(My.Resources.updatebins.appd, False)
             Case 10
                 ret = protocol.validate() 'check the crc
             Case 11
