@@ -31,7 +31,7 @@ Partial Class Form1
         Me.Label3 = New System.Windows.Forms.Label
         Me.Label4 = New System.Windows.Forms.Label
         Me.LabelSerial = New System.Windows.Forms.Label
-        Me.LabelMAC = New System.Windows.Forms.Label
+        Me.LabelHWVer = New System.Windows.Forms.Label
         Me.LabelCurFW = New System.Windows.Forms.Label
         Me.LabelFWUpdateVer = New System.Windows.Forms.Label
         Me.ProgressBar1 = New System.Windows.Forms.ProgressBar
@@ -103,13 +103,13 @@ Partial Class Form1
         Me.LabelSerial.Size = New System.Drawing.Size(0, 13)
         Me.LabelSerial.TabIndex = 6
         '
-        'LabelMAC
+        'LabelHWVer
         '
-        Me.LabelMAC.AutoSize = True
-        Me.LabelMAC.Location = New System.Drawing.Point(126, 230)
-        Me.LabelMAC.Name = "LabelMAC"
-        Me.LabelMAC.Size = New System.Drawing.Size(0, 13)
-        Me.LabelMAC.TabIndex = 7
+        Me.LabelHWVer.AutoSize = True
+        Me.LabelHWVer.Location = New System.Drawing.Point(126, 230)
+        Me.LabelHWVer.Name = "LabelHWVer"
+        Me.LabelHWVer.Size = New System.Drawing.Size(0, 13)
+        Me.LabelHWVer.TabIndex = 7
         '
         'LabelCurFW
         '
@@ -179,7 +179,7 @@ Partial Class Form1
         Me.Controls.Add(Me.ProgressBar1)
         Me.Controls.Add(Me.LabelFWUpdateVer)
         Me.Controls.Add(Me.LabelCurFW)
-        Me.Controls.Add(Me.LabelMAC)
+        Me.Controls.Add(Me.LabelHWVer)
         Me.Controls.Add(Me.LabelSerial)
         Me.Controls.Add(Me.Label4)
         Me.Controls.Add(Me.Label3)
@@ -204,7 +204,7 @@ Partial Class Form1
     Friend WithEvents Label3 As System.Windows.Forms.Label
     Friend WithEvents Label4 As System.Windows.Forms.Label
     Friend WithEvents LabelSerial As System.Windows.Forms.Label
-    Friend WithEvents LabelMAC As System.Windows.Forms.Label
+    Friend WithEvents LabelHWVer As System.Windows.Forms.Label
     Friend WithEvents LabelCurFW As System.Windows.Forms.Label
     Friend WithEvents LabelFWUpdateVer As System.Windows.Forms.Label
     Friend WithEvents ProgressBar1 As System.Windows.Forms.ProgressBar

@@ -109,7 +109,7 @@ Public Class Form1
             Case &HF104    'device info response
                 Call logbin(cobs_decoded, len)
                 LabelSerial.Text = CStr(BitConverter.ToUInt32(cobs_decoded, 4))
-                LabelMAC.Text = CStr(BitConverter.ToUInt32(cobs_decoded, 8))
+                LabelHWVer.Text = CStr(BitConverter.ToUInt32(cobs_decoded, 8))
                 Dim version As UInt32 = BitConverter.ToUInt32(cobs_decoded, 20)
                 If (version = 4294967295) Then    'bootloader erases the whole Flash at the beginning of firmware update
                     LabelCurFW.Text = "Invalid"

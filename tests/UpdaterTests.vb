@@ -25,7 +25,7 @@ Public Class UpdaterTests
             Assert.True(updater.WaitFor(Function(f) f.ButtonStart.Enabled))
             Assert.Equal("Galretra device found", updater.Shown(Function(f) f.LabelStatus.Text))
             Assert.Equal("4242", updater.Shown(Function(f) f.LabelSerial.Text))
-            Assert.Equal("7", updater.Shown(Function(f) f.LabelMAC.Text))
+            Assert.Equal("7", updater.Shown(Function(f) f.LabelHWVer.Text))
             Assert.Equal(shown, updater.Shown(Function(f) f.LabelCurFW.Text))
         End Using
     End Sub
