@@ -160,28 +160,28 @@ Module protocol
     End Function
 
     Private Function crc16(ByVal indata() As Byte, ByVal inlen As Integer, ByVal startoffset As Integer) As UInt16
-        Dim i_uSize_0 As Byte
-        Dim j_uTmp_1 As UInt16
-        Dim uin_ptr As Integer
+        Dim bytes_left As Byte
+        Dim crc_term As UInt16
+        Dim crc_byte As Integer
         Dim my_ptr As Integer
         Dim my_crc As UInt16
 
         my_ptr = startoffset
         my_crc = 65535
-        i_uSize_0 = (inlen And 255)
+        bytes_left = (inlen And 255)
 
-        While (i_uSize_0 > 0)
-            i_uSize_0 = i_uSize_0 - 1
+        While (bytes_left > 0)
+            bytes_left = bytes_left - 1
 
-            uin_ptr = CType((my_crc >> 8) Xor indata(my_ptr), Byte)
+            crc_byte = (my_crc >> 8) Xor indata(my_ptr)
             my_ptr = my_ptr + 1
-            uin_ptr = CType(uin_ptr Xor (uin_ptr >> 4), Byte)
-            j_uTmp_1 = (Convert.ToUInt16(uin_ptr) << 5) Xor uin_ptr
-            j_uTmp_1 = j_uTmp_1 Xor (Convert.ToUInt16(uin_ptr) << 12)
+            crc_byte = crc_byte Xor (crc_byte >> 4)
+            crc_term = (Convert.ToUInt16(crc_byte) << 5) Xor crc_byte
+            crc_term = crc_term Xor (Convert.ToUInt16(crc_byte) << 12)
 
             ' Shifting a UInt16 left drops its top byte, which this bytewise form of the 0x1021
             ' CRC with start value 65535 relies on.
-            my_crc = (my_crc << 8) Xor j_uTmp_1
+            my_crc = (my_crc << 8) Xor crc_term
 
         End While
         Return my_crc
@@ -203,7 +203,7 @@ Module protocol
 
         ' The CRC travels little-endian in bytes 2 and 3 and was computed with those bytes zero,
         ' so they are cleared before recomputing.
-        neededcrc = CType(cobs_decoded(2) + cobs_decoded(3) * 256, UInt16)
+        neededcrc = cobs_decoded(2) + cobs_decoded(3) * 256
         cobs_decoded(2) = 0
         cobs_decoded(3) = 0
 
