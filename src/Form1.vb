@@ -83,7 +83,6 @@ Public Class Form1
                 ' DataReceived runs off the UI thread, so the packet is marshalled to the form.
                 ' Invoke blocks until handlepacket returns before the next byte is read.
                 Me.Invoke(New intdelegate(AddressOf handlepacket), recvpacket, recvlen)
-            Else
             End If
             i -= 1
         End While
