@@ -110,7 +110,7 @@ Public Class Form1
                 LabelSerial.Text = CStr(BitConverter.ToUInt32(cobs_decoded, 4))
                 LabelHWVer.Text = CStr(BitConverter.ToUInt32(cobs_decoded, 8))
                 Dim version As UInt32 = BitConverter.ToUInt32(cobs_decoded, 20)
-                If (version = 4294967295) Then    'bootloader erases the whole Flash at the beginning of firmware update
+                If (version = UInt32.MaxValue) Then    'bootloader erases the whole Flash at the beginning of firmware update
                     LabelCurFW.Text = "Invalid"
                 Else
                     LabelCurFW.Text = CStr(version)
@@ -173,11 +173,11 @@ Public Class Form1
             Case 5
                 ret = erase_sector(5) 'flash sector 5
             Case 6
-                ret = setaddress(134283264) 'set address pointer to 0x08010000
+                ret = setaddress(&H8010000) 'set address pointer to 0x08010000
             Case 7
                 download_finished = dodownload(My.Resources.updatebins.application, False)
             Case 8
-                ret = setaddress(134479840) 'set address pointer to 0x0803FFE0 because the app descriptor starts there
+                ret = setaddress(&H803FFE0) 'set address pointer to 0x0803FFE0 because the app descriptor starts there
             Case 9
                 download_finished = dodownload(My.Resources.updatebins.appd, False)
             Case 10
